@@ -49,6 +49,7 @@ Public Class cTGestionClave
         End Get
         Set(ByVal Value As Boolean)
             bEnabled = Value
+            tmrControl.Enabled = Value
         End Set
     End Property
 
@@ -511,7 +512,7 @@ SErr:
         Dim Sql As String
 
         Try
-            Sql = "Insert Into LogEventos (EvFecha, EvHora, EvMensaje,EvTipoId) Values(" + Fto.FechaSQL(Date.Now) + ",'" + Format(Date.Now, "HH:mm:ss") + "'," + Fto.TextoSQL(Left(Mensaje, 200)) + ",5)"
+            Sql = "Insert Into LogEventos (LogFecha, LogHora, LogMensaje,LogIdTipo) Values(" + Fto.FechaSQL(Date.Now) + ",'" + Format(Date.Now, "HH:mm:ss") + "'," + Fto.TextoSQL(Left(Mensaje, 200)) + ",5)"
             oDatos.Ejecutar(Sql, False)
 
         Catch ex As Exception
@@ -520,7 +521,7 @@ SErr:
 
     End Sub
 
-    Private Sub tmrControl_Tick()
+    Private Sub tmrControl_Tick() Handles tmrControl.Elapsed
         Dim bControlClave As Boolean
         Dim nHoraActual As Long
 

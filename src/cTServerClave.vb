@@ -252,7 +252,7 @@ vError1:
         oKEK.Carpeta = sCarpeta
 
         If oKEK.GrabarArchivoClave(oClave) = False Then
-            sError = MSError
+            sError = oKEK.MSError
             GoTo vError
         End If
 
