@@ -84,11 +84,12 @@ L0:
 
         CarpetaClave()
 
+        oKEK.IDArchivo = sIDEmpresa
+        oKEK.Carpeta = sCarpeta
+
         ' Old unused keys are purged before the reload, so purged rows never reach rsClave.
         BorrarClave()
 
-        oKEK.IDArchivo = sIDEmpresa
-        oKEK.Carpeta = sCarpeta
         If Not oKEK.CargarArchivoClave() Then
             sError = oKEK.MSError
             Exit Function

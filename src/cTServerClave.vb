@@ -150,10 +150,10 @@ vError:
             GoTo vError1
         End If
 
-        BorrarClave()
-
         oKEK.IDArchivo = sIDEmpresa
         oKEK.Carpeta = sCarpeta
+
+        BorrarClave()
 
         If oKEK.CargarArchivoClave = False Then
             sError = oKEK.MSError

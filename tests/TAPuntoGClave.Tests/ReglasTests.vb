@@ -86,9 +86,11 @@ Public Class ReglasTests
         Assert.Equal(2L, Valor("servidor", "Select Count(*) From ClaveTAPunto"))
         Assert.Equal(2L, Valor("cliente", "Select Count(*) From ClaveTAPunto"))
 
-        'Sin operaciones pendientes, la clave 1 se borra con su archivo
+        'Sin operaciones pendientes, al arrancar se borra la clave 1 con su archivo
         Conexion("servidor").Ejecutar("Delete From TransPunto", False)
         Conexion("cliente").Ejecutar("Delete From TransPuntoOff", False)
+        oServer = Servidor(sCarpeta, "000001")
+        oTerminal = Terminal(sCarpeta & "/terminal")
         Assert.True(oServer.CargarClave(), oServer.MSError)
         Assert.True(oTerminal.CargarClave(), oTerminal.MSError)
         Assert.Equal(2L, Valor("servidor", "Select Min(ClaTAPIDSecuencia) From ClaveTAPunto"))
