@@ -26,8 +26,8 @@ Public Class ReglasTests
     Public Sub SinCarpetaDeClavesNoHayClave()
         Limpiar()
         Dim oCentral As New cTGestionClave With {.SetConexion = Conexion("central"), .SetCrypAPI = Cryp}
-        Dim oServer = Servidor("", "000001")
-        oServer.Carpeta = ""
+        Dim oServer As New cTServerClave With {.SetUdlConexion = Udl("servidor"), .IDEmpresa = "000001", .SetCrypAPI = Cryp}
+        oServer.IniciarConexionBD()
         Dim sRespuesta = ""
 
         Assert.False(oCentral.ValidarClaveServer())
