@@ -3,6 +3,7 @@
 # creates the central, server and terminal databases with their schemas, runs the tests under Mono.
 set -euo pipefail
 cd "$(dirname "$0")"
+export PATH="$PATH:/usr/sbin:/sbin"
 
 if ! command -v mono >/dev/null || [ ! -x /usr/sbin/mariadbd ]; then
   apt-get update
