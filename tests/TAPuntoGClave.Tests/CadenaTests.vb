@@ -58,11 +58,9 @@ Public Class CadenaTests
 
     <Fact>
     Public Sub ServidorRespondeAlTerminal()
-        Dim sCarpeta = Limpiar()
-        Dim sClave = ClaveEmpresa(Central(sCarpeta), "000001", 0)
-        Dim oServer = Servidor(sCarpeta, "000001")
+        Dim sClave = ""
+        Dim oServer = ServidorConClave(Limpiar(), sClave)
         Dim sRespuesta = ""
-        Assert.True(oServer.GrabarClave(sClave), oServer.MSError)
 
         Assert.True(oServer.ValidarClave(SesionTerminal(0), sRespuesta), oServer.MSError)
         Assert.Equal(Left(sClave, 16) & Mid(sClave, 65, 48) & Mid(sClave, 113, 16), sRespuesta)
@@ -75,11 +73,9 @@ Public Class CadenaTests
 
     <Fact>
     Public Sub TerminalGrabaYCargaLaClaveEnLaCarpetaDelUsuario()
-        Dim sCarpeta = Limpiar()
-        Dim sClave = ClaveEmpresa(Central(sCarpeta), "000001", 0)
-        Dim oServer = Servidor(sCarpeta, "000001")
+        Dim sClave = ""
+        Dim oServer = ServidorConClave(Limpiar(), sClave)
         Dim sRespuesta = ""
-        Assert.True(oServer.GrabarClave(sClave), oServer.MSError)
         Assert.True(oServer.ValidarClave(SesionTerminal(0), sRespuesta), oServer.MSError)
         Try
             Dim oTerminal = Terminal("")

@@ -77,4 +77,11 @@ Module Entorno
         Assert.True(oCentral.ValidarClave(SesionEmpresa(Empresa, Secuencia), ClaveEmpresa), oCentral.MSError)
     End Function
 
+    ' A server of company 000001 holding the central's first key for it, the 128 chars in Clave.
+    Public Function ServidorConClave(ByVal Carpeta As String, ByRef Clave As String) As cTServerClave
+        Clave = ClaveEmpresa(Central(Carpeta), "000001", 0)
+        ServidorConClave = Servidor(Carpeta, "000001")
+        Assert.True(ServidorConClave.GrabarClave(Clave), ServidorConClave.MSError)
+    End Function
+
 End Module
