@@ -123,7 +123,7 @@ SErr:
 
         sIDEmpresa = Trim(Mid(ICliente, 1, 6))
 
-        If Len(ICliente) < 35 Then
+        If Len(ICliente) < 42 Then
             sError = "Mensaje Inicio Sesion Incompleto"
             GoTo SErr
         End If

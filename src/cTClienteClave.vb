@@ -112,13 +112,11 @@ L0:
             ' The in-memory table now holds decrypted keys, which ClaveKID reads later; the
             ' database row is not updated.
             rsClave.Rows(nIndex).Item("ClaClave") = DesencriptarCampo(oCryp, rsClave.Rows(nIndex).Item("ClaClave"), sClaveKEK)
-            ' Rows arrive in ascending sequence, and nMaxSecuencia only advances when the
-            ' decrypted key is non-empty.
-            If rsClave.Rows(nIndex).Item("ClaIDSecuencia") > nMaxSecuencia Then
+            ' Rows arrive in ascending sequence, and sMaxClave and nMaxSecuencia only advance
+            ' when the decrypted key is non-empty.
+            If rsClave.Rows(nIndex).Item("ClaIDSecuencia") > nMaxSecuencia And rsClave.Rows(nIndex).Item("ClaClave") <> "" Then
                 sMaxClave = rsClave.Rows(nIndex).Item("ClaClave")
-                If sMaxClave <> "" Then
-                    nMaxSecuencia = rsClave.Rows(nIndex).Item("ClaIDSecuencia")
-                End If
+                nMaxSecuencia = rsClave.Rows(nIndex).Item("ClaIDSecuencia")
             End If
         Next nIndex
         ' This is only logged, and the function still returns True with an empty sClaveK; ClaveK()
@@ -157,6 +155,7 @@ L1:
         Dim sClaveEnc As String
         Dim sClaveBD As String
         Dim rsClaveT As DataTable
+        Dim drClave As DataRow
 
         GrabarClave = False
 
@@ -232,9 +231,14 @@ L1:
             oDatos.Ejecutar(sSql, False)
         End If
 
-        ' crSIGMENSAJE makes the new key current without reloading, so rsClave does not contain
-        ' it. Any other code triggers a full CargarClave, including the purge.
+        ' crSIGMENSAJE makes the new key current without reloading, and adds it to rsClave for
+        ' ClaveKID. Any other code triggers a full CargarClave, including the purge.
         If sMsgCode = oMClave.CodRESPUESTA.crSIGMENSAJE Then
+            If rsClave Is Nothing Then rsClave = rsClaveT.Clone()
+            drClave = rsClave.NewRow()
+            drClave("ClaIDSecuencia") = nSecuencia
+            drClave("ClaClave") = sClave
+            rsClave.Rows.Add(drClave)
             sClaveK = sClave
             nClaveID = nSecuencia
             GrabarClave = True
@@ -291,8 +295,7 @@ L2:
 
         On Error GoTo L1
 
-        ' The current key is served directly, which covers a key set by GrabarClave that is not in
-        ' rsClave.
+        ' The current key is served directly.
         If nClaveID = IDSecuencia Then
             sClave = sClaveK
         Else

@@ -139,7 +139,7 @@ vError:
 
         CargarClave = False
 
-        On Error GoTo vError1
+        On Error GoTo vError2
 
         sClaveK = ""
         nClaveID = 0
@@ -177,9 +177,9 @@ vError:
                 drClave("ClaTAPClave") = DesencriptarCampo(oCryp, drClave("ClaTAPClave"), sClaveKEK)
 
                 'Buscar Clave de Secreta de Comunicacion Vigente
-                If drClave("ClaTAPIDSecuencia") > nClave Then
+                If drClave("ClaTAPIDSecuencia") > nClave And Trim(drClave("ClaTAPClave")) <> "" Then
                     sClave = drClave("ClaTAPClave")
-                    If Trim(sClave) <> "" Then nClave = drClave("ClaTAPIDSecuencia")
+                    nClave = drClave("ClaTAPIDSecuencia")
                 End If
             Next
 
@@ -198,6 +198,10 @@ vError1:
         GuardarLogEventos(sError)
         GoTo vError
 
+vError2:
+        sError = "ERROR Cargar Clave - " & Err.Number & " " & Err.Description
+        GoTo vError1
+
     End Function
     Public Function GrabarClave(ByVal IClave As String) As Boolean
         Dim dtClave As DataTable    'Datos Por Clave (se leera el que tenga el estatus mayor = estatus vigente)
@@ -206,6 +210,7 @@ vError1:
         Dim nSecuencia As Long
         Dim sClaveCript, sClaveKCTCript, sClaveKEKCTCript As String
         Dim oClave As cTArchivoClave.ESTRUCTURACLAVE
+        Dim drClave As DataRow
 
         GrabarClave = False
 
@@ -226,7 +231,7 @@ vError1:
         'Si la Clave mandada es la misma, simplemente marcar OK
         If nSecuencia = nClaveID Then
             GrabarClave = True
-            GoTo vError1
+            GoTo vError
         End If
 
         If Len(IClave) < 128 Then
@@ -281,6 +286,12 @@ vError1:
 
         Select Case sOperacion
             Case oMClave.CodRESPUESTA.crSIGMENSAJE
+                'Sin Recargar: la Clave nueva se agrega a las Claves en Memoria
+                If Me.dtClave Is Nothing Then Me.dtClave = dtClave.Clone()
+                drClave = Me.dtClave.NewRow()
+                drClave("ClaTAPIDSecuencia") = nSecuencia
+                drClave("ClaTAPClave") = sClave
+                Me.dtClave.Rows.Add(drClave)
                 sClaveK = sClave
                 nClaveID = nSecuencia
                 GrabarClave = True
@@ -484,7 +495,8 @@ vError:
             oDatos.Conectar()
 
         Catch ex As Exception
-            GuardarLogEventos("Error TAP Gestion de Clave Iniciar BD - " & ex.GetBaseException.Message)
+            sError = "Error TAP Gestion de Clave Iniciar BD - " & ex.GetBaseException.Message
+            GuardarLogEventos(sError)
         End Try
     End Sub
 

@@ -54,6 +54,20 @@ Public Class CadenaTests
         Assert.Equal(1L, oOtro.ClaveID())
         Assert.Equal(Mid(sClave, 17, 16), oOtro.ClaveKID(1))
         Assert.Contains("Fin Grabar Archivo Clave - 000001-1", IO.File.ReadAllText(sCarpeta & "/servidor/TAPuntoGClave.log"))
+
+        'La clave 2 sin su archivo no se puede leer: la 1, aun en uso, sigue vigente
+        Conexion("servidor").Ejecutar("Insert Into TransPunto (TpoIDClave,TpoAprobado,TpoReverso,TpoLote) Values (1,1,0,0)", False)
+        Assert.True(oOtro.GrabarClave("01000002" & Mid(sClave, 9)), oOtro.MSError)
+        IO.File.Delete(sCarpeta & "/servidor/000001_000002.kek")
+        oOtro = Servidor(sCarpeta, "000001")
+        Assert.True(oOtro.CargarClave(), oOtro.MSError)
+        Assert.Equal(1L, oOtro.ClaveID())
+        Assert.Equal(Mid(sClave, 17, 16), oOtro.ClaveK())
+
+        'Dos claves seguidas con 02 (sigue otro mensaje): la primera sigue a mano
+        Assert.True(oOtro.GrabarClave("02000003" & Mid(sClave, 9)), oOtro.MSError)
+        Assert.True(oOtro.GrabarClave("02000004" & Mid(sClave, 9)), oOtro.MSError)
+        Assert.Equal(Mid(sClave, 17, 16), oOtro.ClaveKID(3))
     End Sub
 
     <Fact>
@@ -91,6 +105,21 @@ Public Class CadenaTests
         Finally
             IO.File.Delete(CarpetaUsuario() & "TSCLIE_000001.kek")
         End Try
+
+        'Dos claves seguidas con 02 (sigue otro mensaje): la primera sigue a mano
+        Dim sCarpeta = Limpiar()
+        Dim oTerm = Terminal(sCarpeta & "/terminal")
+        Assert.True(oTerm.GrabarClave("02" & Mid(sRespuesta, 3)), oTerm.MSError)
+        Assert.True(oTerm.GrabarClave("02000002" & Mid(sRespuesta, 9)), oTerm.MSError)
+        Assert.Equal(Mid(sClave, 65, 16), oTerm.ClaveKID(1))
+
+        'La clave 2 sin su archivo no se puede leer: la 1, aun en uso, sigue vigente
+        Conexion("cliente").Ejecutar("Insert Into TransPuntoOff (TpfIDClave) Values (1)", False)
+        IO.File.Delete(sCarpeta & "/terminal/TSCLIE_000002.kek")
+        oTerm = Terminal(sCarpeta & "/terminal")
+        Assert.True(oTerm.CargarClave(), oTerm.MSError)
+        Assert.Equal(1L, oTerm.ClaveID())
+        Assert.Equal(Mid(sClave, 65, 16), oTerm.ClaveK())
     End Sub
 
     <Fact>
