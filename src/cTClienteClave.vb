@@ -389,7 +389,7 @@ L1:
     End Sub
 
     Sub New()
-        oKEK.ModoLog = 0
+        oKEK.ModoLog = cTArchivoClave.TIPO_MODOLOG.SinRegistro
         sCarpeta = ""
     End Sub
 

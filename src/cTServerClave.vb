@@ -471,7 +471,7 @@ vError:
         Return Replace(Convert.ToString(Valor), "'", "''")
     End Function
     Public Sub New()
-        oKEK.ModoLog = 1
+        oKEK.ModoLog = cTArchivoClave.TIPO_MODOLOG.RegistroInicioFin
     End Sub
     Public Sub Liberar()
         If Not IsNothing(oDatos) Then oDatos.CerrarConexion()
