@@ -98,10 +98,10 @@ vError:
                     oClave.Carpeta = sCarpeta
                     If oClave.CargarArchivoClave() = False Then Throw New Exception("No se pudo Acceder a Informacion de Claves")
 
-                    sClaveKEKCT = Trim(oClave.ClaveKEKID(dtClave.Rows(0)("ClaTAPEmpId"), dtClave.Rows(0)("ClaTAPIDSecuencia")))
-                    sClaveKCT = Trim(DesencriptarCampo(oCryp, dtClave.Rows(0)("ClaTAPClaveKCT"), sClaveKEKCT))
-                    sClaveKEK = Trim(DesencriptarCampo(oCryp, dtClave.Rows(0)("ClaTAPClaveKEKCT"), sClaveKEKCT))
-                    If sClaveKEKCT = "" Or sClaveKCT = "" Or sClaveKEK = "" Then Throw New Exception("No se pudo Acceder a la Informacion de Claves")
+                    sClaveKEK = Trim(oClave.ClaveKEKID(dtClave.Rows(0)("ClaTAPEmpId"), dtClave.Rows(0)("ClaTAPIDSecuencia")))
+                    sClaveKCT = Trim(DesencriptarCampo(oCryp, dtClave.Rows(0)("ClaTAPClaveKCT"), sClaveKEK))
+                    sClaveKEKCT = Trim(DesencriptarCampo(oCryp, dtClave.Rows(0)("ClaTAPClaveKEKCT"), sClaveKEK))
+                    If sClaveKEK = "" Or sClaveKCT = "" Or sClaveKEKCT = "" Then Throw New Exception("No se pudo Acceder a la Informacion de Claves")
 
                     If dtClave.Rows.Count = 1 Then
                         sMensaje = oMClave.CodRESPUESTA.crAPROBADO
@@ -110,7 +110,7 @@ vError:
                     End If
 
                     sMensaje = sMensaje & Format(dtClave.Rows(0)("ClaTAPIDSecuencia"), "000000") _
-                        & dtClave.Rows(0)("ClaTAPVersion") & Format(dtClave.Rows(0)("ClaTAPIDAlgoritmo"), "00") & sClaveKCT & sClaveKEK
+                        & dtClave.Rows(0)("ClaTAPVersion") & Format(dtClave.Rows(0)("ClaTAPIDAlgoritmo"), "00") & sClaveKCT & sClaveKEKCT
                     sMensaje = sMensaje _
                         & Format(dtClave.Rows(0)("ClaTAPFechaCreado"), "yyyyMMdd") & Format(dtClave.Rows(0)("ClaTAPFechaVence"), "yyyyMMdd")
 
