@@ -47,7 +47,7 @@ Public Class cTArchivoClave
 
         CargarArchivoClave = False
 
-        On Error GoTo L1
+        On Error GoTo SErr
 
         Registrar("Inicio Cargar Archivo Clave - " & IDArchivo)
         lClaves.Clear()
@@ -71,50 +71,50 @@ Public Class cTArchivoClave
             CargarArchivoClave = True
         End If
 
-L0:
+Salir:
         Registrar("Fin Cargar Archivo Clave - " & IDArchivo)
         On Error GoTo 0
         Exit Function
 
-L1:
+SErr:
         lClaves.Clear()
         sError = "ERROR al Cargar Archivo Clave - " & Err.Number & " " & Err.Description
-        GoTo L0
+        GoTo Salir
 
     End Function
 
     Public Function GrabarArchivoClave(ByVal KEY As ESTRUCTURACLAVE) As Boolean
         GrabarArchivoClave = False
 
-        On Error GoTo L1
+        On Error GoTo SErr
 
         Registrar("Inicio Grabar Archivo Clave - " & KEY.IDEmpresa & "-" & KEY.IDSecuencia)
         oCryp.EncriptarArchivo(NombreArchivo(KEY.IDEmpresa, KEY.IDSecuencia), Join({KEY.IDEmpresa, CStr(KEY.IDSecuencia), KEY.Version,
                                CStr(KEY.IDAlgoritmo), KEY.FechaCreado, KEY.FechaVence, KEY.Clave}, vbTab))
         GrabarArchivoClave = True
 
-L0:
+Salir:
         Registrar("Fin Grabar Archivo Clave - " & KEY.IDEmpresa & "-" & KEY.IDSecuencia)
         On Error GoTo 0
         Exit Function
 
-L1:
+SErr:
         sError = "ERROR al Grabar Archivo Clave - " & Err.Number & " " & Err.Description
-        GoTo L0
+        GoTo Salir
 
     End Function
 
     Public Function BorrarArchivoClave(ByVal IDEmpresa As String, ByVal IDSecuencia As Long) As Boolean
         BorrarArchivoClave = False
 
-        On Error GoTo L1
+        On Error GoTo SErr
 
         Registrar("Borrar Archivo Clave - " & IDEmpresa & "-" & IDSecuencia)
         IO.File.Delete(NombreArchivo(IDEmpresa, IDSecuencia))
         BorrarArchivoClave = True
         Exit Function
 
-L1:
+SErr:
         sError = "ERROR al Borrar Archivo Clave - " & Err.Number & " " & Err.Description
         On Error GoTo 0
     End Function

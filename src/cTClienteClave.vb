@@ -56,13 +56,13 @@ Public Class cTClienteClave
 
     Private Sub CarpetaClave()
 
-        On Error GoTo L0
+        On Error GoTo Salir
 
         If sCarpeta <> "" Then Exit Sub
 
         sCarpeta = CarpetaUsuario()
 
-L0:
+Salir:
         On Error GoTo 0
     End Sub
 
@@ -76,7 +76,7 @@ L0:
 
         CargarClave = False
 
-        On Error GoTo L1
+        On Error GoTo SErr
 
         sClaveK = ""
         nClaveID = 0
@@ -131,15 +131,15 @@ L0:
 
         CargarClave = True
 
-L0:
+Salir:
         On Error GoTo 0
 
         Exit Function
 
-L1:
+SErr:
         sError = "ERROR al Cargar Clave - " & Err.Number & " " & Err.Description
         GuardarLog(sCarpeta, sError)
-        GoTo L0
+        GoTo Salir
 
     End Function
 
@@ -159,7 +159,7 @@ L1:
 
         GrabarClave = False
 
-        On Error GoTo L2
+        On Error GoTo ErrProc
 
         CarpetaClave()
 
@@ -167,7 +167,7 @@ L1:
         ' enough to accept a key that is already current.
         If Len(IClave) < 8 Then
             sError = "Mensaje de Intercambio de Claves Incompleto"
-            GoTo L0
+            GoTo Salir
         End If
 
         sMsgCode = Mid(IClave, 1, 2)
@@ -176,14 +176,14 @@ L1:
         nSecuencia = Val(Mid(IClave, 3, 6))
         If nSecuencia = nClaveID Then
             GrabarClave = True
-            GoTo L0
+            GoTo Salir
         End If
 
         ' Fixed layout up to position 80: version 9-14, algorithm 15-16, key 17-32, encrypted key
         ' 33-64, and two yyyymmdd dates at 65-72 and 73-80.
         If Len(IClave) < 80 Then
             sError = "Mensaje de Intercambio de Claves Incompleto"
-            GoTo L0
+            GoTo Salir
         End If
 
         With IEstruct
@@ -207,7 +207,7 @@ L1:
         ' The key file is written first, so a failure here leaves the database untouched.
         If Not oKEK.GrabarArchivoClave(IEstruct) Then
             sError = oKEK.MSError
-            GoTo L1
+            GoTo SErr
         End If
 
         sSql = "Select * From ClaveTAPunto " & _
@@ -219,7 +219,7 @@ L1:
             sClaveBD = EncriptarCampo(oCryp, sClave, sClaveEnc)
             If Trim(sClaveBD) = "" Then
                 sError = "ERROR al Grabar Clave - Falla en Metodo de Encriptacion"
-                GoTo L1
+                GoTo SErr
             End If
             sSql = "Insert Into ClaveTAPunto (ClaEmpId,ClaIDSecuencia,ClaFechaCreado,ClaFechaVence,ClaVersion,ClaIDAlgoritmo,ClaClave) " & _
                    "Values('" & sIDEmpresa & "'," & IEstruct.IDSecuencia & ",'" & _
@@ -248,18 +248,18 @@ L1:
             End If
         End If
 
-L0:
+Salir:
         On Error GoTo 0
 
         Exit Function
 
-L1:
+SErr:
         GuardarLog(sCarpeta, sError)
-        GoTo L0
+        GoTo Salir
 
-L2:
+ErrProc:
         sError = "ERROR al Grabar Clave - " & Err.Number & " " & Err.Description
-        GoTo L1
+        GoTo SErr
 
     End Function
 
@@ -293,7 +293,7 @@ L2:
 
         Dim sClave As String = ""
 
-        On Error GoTo L1
+        On Error GoTo SErr
 
         ' The current key is served directly.
         If nClaveID = IDSecuencia Then
@@ -301,7 +301,7 @@ L2:
         Else
             If rsClave Is Nothing Then
                 sError = "No hay registro de Clave para Empresa : " & sIDEmpresa
-                GoTo L0
+                GoTo Salir
             End If
             ' The filter stays on DefaultView until the next call changes it.
             rsClave.DefaultView.RowFilter = "ClaIDSecuencia = " & IDSecuencia
@@ -314,16 +314,16 @@ L2:
             sError = "No hay registro de Clave Empresa-Secuencia : " & sIDEmpresa & "-" & IDSecuencia
         End If
 
-L0:
+Salir:
         ClaveKID = sClave
 
         On Error GoTo 0
 
         Exit Function
 
-L1:
+SErr:
         sError = "ERROR Clave BD - " & Err.Description
-        GoTo L0
+        GoTo Salir
 
     End Function
 
@@ -338,7 +338,7 @@ L1:
         Dim sError As String
         Dim sClave As String
 
-        On Error GoTo L1
+        On Error GoTo SErr
 
         sSql = "Select * From ClaveTAPunto " & _
                "Where ClaEmpId = '" & sIDEmpresa & "' " & _
@@ -346,7 +346,7 @@ L1:
         rsClaveT = oDatos.GetTable(sSql)
         ' At least one row always survives, because the loop runs Count-1 times, oldest first.
         If rsClaveT.Rows.Count <= 1 Then
-            GoTo L0
+            GoTo Salir
         End If
 
         nIndex = 0
@@ -376,15 +376,15 @@ L1:
             nIndex = nIndex + 1
         Next nCant
 
-L0:
+Salir:
         On Error GoTo 0
 
         Exit Sub
 
-L1:
+SErr:
         sError = "ERROR al Borrar Clave - " & Err.Number & " " & Err.Description
         GuardarLog(sCarpeta, sError)
-        GoTo L0
+        GoTo Salir
 
     End Sub
 

@@ -59,13 +59,13 @@ Public Class cTServerClave
         End Get
     End Property
     Private Sub CarpetaClave()
-        On Error GoTo vError
+        On Error GoTo SErr
 
         If sCarpeta = "" Then Exit Sub
         If Mid$(sCarpeta, Len(sCarpeta), 1) = "\" Then sCarpeta = Mid$(sCarpeta, 1, Len(sCarpeta) - 1)
         If Trim(Dir$(sCarpeta, FileAttribute.Directory)) = "" Then MkDir(sCarpeta)
 
-vError:
+SErr:
         sCarpeta = sCarpeta & "\"
         On Error GoTo 0
 
@@ -139,7 +139,7 @@ vError:
 
         CargarClave = False
 
-        On Error GoTo vError2
+        On Error GoTo ErrProc
 
         sClaveK = ""
         nClaveID = 0
@@ -147,7 +147,7 @@ vError:
 
         If Trim(sCarpeta) = "" Then
             sError = "Falta Especificar Carpeta Claves"
-            GoTo vError1
+            GoTo SErr
         End If
 
         oKEK.IDArchivo = sIDEmpresa
@@ -157,7 +157,7 @@ vError:
 
         If oKEK.CargarArchivoClave = False Then
             sError = oKEK.MSError
-            GoTo vError
+            GoTo Salir
         End If
 
         sQuery = "Select * From ClaveTAPunto Where ClaTAPEmpId = '" & EscaparTexto(sIDEmpresa) & "' Order By ClaTAPIDSecuencia"
@@ -165,7 +165,7 @@ vError:
         If dtClave.Rows.Count = 0 Then
             sError = "ERROR Cargar Clave - No Existe Clave en BD para Empresa : " & sIDEmpresa
             GuardarLogEventos(sError)
-            GoTo vError
+            GoTo Salir
 
         Else
             Dim sClave As String = ""                 'Clave Secreta de Comunicaccion
@@ -190,17 +190,17 @@ vError:
         CargarClave = True
 
         '==================================================================
-vError:
+Salir:
         On Error GoTo 0
         Exit Function
 
-vError1:
+SErr:
         GuardarLogEventos(sError)
-        GoTo vError
+        GoTo Salir
 
-vError2:
+ErrProc:
         sError = "ERROR Cargar Clave - " & Err.Number & " " & Err.Description
-        GoTo vError1
+        GoTo SErr
 
     End Function
     Public Function GrabarClave(ByVal IClave As String) As Boolean
@@ -214,16 +214,16 @@ vError2:
 
         GrabarClave = False
 
-        On Error GoTo vError2
+        On Error GoTo ErrProc
 
         If Trim(sCarpeta) = "" Then
             sError = "Falta Especificar Carpeta Claves"
-            GoTo vError1
+            GoTo SErr
         End If
 
         If Len(IClave) < 8 Then
             sError = "Mensaje de Intercambio de Claves Incompleto"
-            GoTo vError1
+            GoTo SErr
         End If
         sOperacion = Mid$(IClave, 1, 2)
         nSecuencia = Val(Mid$(IClave, 3, 6))
@@ -231,12 +231,12 @@ vError2:
         'Si la Clave mandada es la misma, simplemente marcar OK
         If nSecuencia = nClaveID Then
             GrabarClave = True
-            GoTo vError
+            GoTo Salir
         End If
 
         If Len(IClave) < 128 Then
             sError = "Mensaje de Intercambio de Claves Incompleto"
-            GoTo vError
+            GoTo Salir
         End If
 
         oClave.IDEmpresa = sIDEmpresa
@@ -258,7 +258,7 @@ vError2:
 
         If oKEK.GrabarArchivoClave(oClave) = False Then
             sError = oKEK.MSError
-            GoTo vError
+            GoTo Salir
         End If
 
         sQuery = "Select * From ClaveTAPunto " _
@@ -272,7 +272,7 @@ vError2:
             sClaveKEKCTCript = EncriptarCampo(oCryp, sClaveKEKCT, sClaveKEK)
             If Trim(sClaveCript) = "" Or Trim(sClaveKCTCript) = "" Or Trim(sClaveKEKCTCript) = "" Then
                 sError = "ERROR Grabar Clave - Falla en Metodo de Encriptacion"
-                GoTo vError1
+                GoTo SErr
             End If
 
             sQuery = "Insert Into ClaveTAPunto " _
@@ -301,17 +301,17 @@ vError2:
         End Select
 
         '==================================================================
-vError:
+Salir:
         On Error GoTo 0
         Exit Function
 
-vError1:
+SErr:
         GuardarLogEventos(sError)
-        GoTo vError
+        GoTo Salir
 
-vError2:
+ErrProc:
         sError = "ERROR Grabar Clave - " & Err.Number & " " & Err.Description
-        GoTo vError1
+        GoTo SErr
 
     End Function
     Public Function ClaveK() As String
@@ -338,14 +338,14 @@ vError2:
     Public Function ClaveKID(ByVal IDSecuencia As Long) As String
         Dim sClave As String = ""
 
-        On Error GoTo vError1
+        On Error GoTo SErr
 
         If nClaveID = IDSecuencia Then
             sClave = sClaveK
         Else
             If dtClave Is Nothing Then
                 sError = "No hay registro de Clave para Empresa : " & sIDEmpresa
-                GoTo vError
+                GoTo Salir
             End If
 
             dtClave.DefaultView.RowFilter = "ClaTAPIDSecuencia = " & IDSecuencia
@@ -357,13 +357,13 @@ vError2:
             sError = "No hay registro de Clave Empresa-Secuencia : " & sIDEmpresa & "-" & CStr(IDSecuencia)
         End If
 
-vError:
+Salir:
         ClaveKID = sClave
         On Error GoTo 0
         Exit Function
-vError1:
+SErr:
         sError = "ERROR Clave BD - " & Err.Description
-        GoTo vError
+        GoTo Salir
 
     End Function
 
@@ -371,11 +371,11 @@ vError1:
         Dim sQuery, sMensaje, sCampo As String
         Dim dtClave, dtTrans, dtTransST As DataTable
 
-        On Error GoTo vError
+        On Error GoTo SErr
 
         If Trim(sCarpeta) = "" Then
             sError = "Falta Especificar Carpeta Claves"
-            GoTo vError
+            GoTo SErr
         End If
 
         Dim dRW As DataRow
@@ -390,7 +390,7 @@ vError1:
 
         sQuery = "Select * From ClaveTAPunto Where ClaTAPEmpId = '" & EscaparTexto(sIDEmpresa) & "' Order By ClaTAPIDSecuencia Asc"
         dtClave = oDatos.GetTable(sQuery)
-        If dtClave.Rows.Count <= nMinCant Then GoTo vError1
+        If dtClave.Rows.Count <= nMinCant Then GoTo Salir
 
         nC = 0
         nCant = dtClave.Rows.Count
@@ -446,13 +446,13 @@ vError1:
             nCant -= 1
         End While
 
-vError1:
+Salir:
         On Error GoTo 0
         Exit Sub
-vError:
+SErr:
         sMensaje = "ERROR Borrar Clave - " & Err.Number & " " & Err.Description
         GuardarLogEventos(sMensaje)
-        GoTo vError1
+        GoTo Salir
 
     End Sub
     Public Sub GuardarLogEventos(ByVal Mensaje As String)

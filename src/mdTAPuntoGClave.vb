@@ -7,19 +7,19 @@ Public Module mdTAPuntoGClave
     ' Devuelve "" ante cualquier falla: los llamadores la reconocen asi.
     Public Function EncriptarCampo(ByVal oCryp As Nad2010CrypAPI.NadCrypAPI, ByVal Valor As Object, ByVal Clave As Object) As String
         EncriptarCampo = ""
-        On Error GoTo L0
+        On Error GoTo Salir
         If Trim(Valor & "") = "" Or Trim(Clave & "") = "" Then Exit Function
         EncriptarCampo = oCryp.EncriptarTexto(Valor & "", Clave & "")
-L0:
+Salir:
         On Error GoTo 0
     End Function
 
     Public Function DesencriptarCampo(ByVal oCryp As Nad2010CrypAPI.NadCrypAPI, ByVal Valor As Object, ByVal Clave As Object) As String
         DesencriptarCampo = ""
-        On Error GoTo L0
+        On Error GoTo Salir
         If Trim(Valor & "") = "" Or Trim(Clave & "") = "" Then Exit Function
         DesencriptarCampo = oCryp.DesencriptarTexto(Valor & "", Clave & "")
-L0:
+Salir:
         On Error GoTo 0
     End Function
 
